@@ -225,7 +225,7 @@ Public Class Api
             offset += 4
         End Sub
         ''' <summary>
-        ''' Layout read here: status (2 bytes), functions (2), a 256-character UTF-16 name field
+        ''' Layout read here: status (2 bytes), function (2), a 256-character UTF-16 name field
         ''' (512 bytes), then four Int32 counters. The counters start at byte 516, so the buffer
         ''' must be at least 532 bytes.
         ''' </summary>
@@ -235,7 +235,7 @@ Public Class Api
             Dim offset As Integer
             flkstatus.status = BitConverter.ToInt16(ByteBuf, offset)
             offset += 2
-            flkstatus.functions = BitConverter.ToInt16(ByteBuf, offset)
+            flkstatus.function = BitConverter.ToInt16(ByteBuf, offset)
             offset += 2
             flkstatus.FileName = ""
             ' Each character is two bytes, low byte first. The loop stops at the first zero
@@ -311,7 +311,7 @@ Public Class Api
             Dim wChar As Integer
             Dim offset As Integer
             Dim byteWchar(finfoex.name.Length - 1) As Char
-            finfoex.name.CopyTo(0, byteWchar, 0, finfoex.name.Length)
+            finfoex.name.CopyTo(byteWchar, 0)
             ' The name is always written as exactly 256 UTF-16 units. Shorter names are padded
             ' with zeros, and only the first 256 characters of a longer name are written, with no
             ' terminator.
