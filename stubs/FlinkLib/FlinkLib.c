@@ -562,17 +562,17 @@ int FLKGetDiskInfo(void *h, uint8_t drive, uint8_t *dinfo)
 {
     port *p = begin(h, F_DISKINFO);
     dinfo_t d = { 0, 0, 2 };
-    char a[PATH_MAX];
+    char dir[PATH_MAX], a[PATH_MAX];
     struct stat st;
     names l = { 0 };
     long used = 0;
     if (!p) return FLK_PRM;
     if (!isalpha(drive) || !dinfo) return bad(p);
-    snprintf(a, sizeof a, "%s/%c", p->root, toupper(drive));
-    if (!stat(a, &st) && S_ISDIR(st.st_mode)) {
-        collect(a, "", "*", 1, 1, &l);
+    snprintf(dir, sizeof dir, "%s/%c", p->root, toupper(drive));
+    if (!stat(dir, &st) && S_ISDIR(st.st_mode)) {
+        collect(dir, "", "*", 1, 1, &l);
         for (int i = 0; i < l.n; i++) {
-            snprintf(a, sizeof a, "%s/%c/%s", p->root, toupper(drive), l.v[i]);
+            snprintf(a, sizeof a, "%s/%s", dir, l.v[i]);
             if (!stat(a, &st)) used += st.st_size;
         }
         free_names(&l);
