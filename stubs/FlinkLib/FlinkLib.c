@@ -239,7 +239,8 @@ static int copy(const char *a, const char *b, int append)
     struct stat st;
     ssize_t n = 0;
     int r = 0, e, in = open(a, O_RDONLY), out;
-    if (in < 0 || fstat(in, &st)) return 1;
+    if (in < 0) return 1;
+    fstat(in, &st);
     out = open(b, O_WRONLY | O_CREAT | (append ? O_APPEND : O_TRUNC), 0666);
     if (out < 0) r = 2;
     while (!r && (n = read(in, buf, sizeof buf)) > 0)
