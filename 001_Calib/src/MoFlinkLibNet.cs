@@ -441,6 +441,7 @@ namespace Calib
                     func = dllApi.FLKFileSend(hPort,mode ,fName ,dir,protect);
                 }catch(Exception msg)
                 {
+                    func = Def.FLK_NG;
                     System.Windows.Forms.MessageBox.Show(msg.ToString(),"Info FLKFileSend()");
                 }
                 return func;
@@ -456,6 +457,7 @@ namespace Calib
                     func = dllApi.FLKFileAdd(hPort,sfName ,rfName);
                 }catch(Exception msg)
                 {
+                    func = Def.FLK_NG;
                     System.Windows.Forms.MessageBox.Show(msg.ToString(),"Info FLKFileAdd()");
                 }
                 return func;
@@ -471,6 +473,7 @@ namespace Calib
                     func = dllApi.FLKFileRecv(hPort,mode,fName,dir,protect);
                 }catch(Exception msg)
                 {
+                    func = Def.FLK_NG;
                     System.Windows.Forms.MessageBox.Show(msg.ToString(),"Info FLKFileRecv()");
                 }
                 return func;
@@ -486,6 +489,7 @@ namespace Calib
                     func = dllApi.FLKClose(hPort ,endKind);
                 }catch(Exception msg)
                 {
+                    func = Def.FLK_NG;
                     System.Windows.Forms.MessageBox.Show(msg.ToString(),"Info FLKClose()");
                 }
                 return func;
@@ -503,6 +507,7 @@ namespace Calib
                     MoFlinkLibNet.inCall.ByteBufToFLK_ERRINFO(ByteBuf, ref errinfo);
                 }catch(Exception msg)
                 {
+                    func = Def.FLK_NG;
                     System.Windows.Forms.MessageBox.Show(msg.ToString(),"Info FLKReadErrStat()");
                 }
                 return func;
@@ -520,6 +525,7 @@ namespace Calib
                     MoFlinkLibNet.inCall.ByteBufToFLK_STATUS(ByteBuf, ref flkstatus);
                 }catch(Exception msg)
                 {
+                    func = Def.FLK_NG;
                     System.Windows.Forms.MessageBox.Show(msg.ToString(),"Info FLKReadStatus()");
                 }
                 return func;
@@ -535,6 +541,7 @@ namespace Calib
                     func = dllApi.FLKIdle(hPort ,script);
                 }catch(Exception msg)
                 {
+                    func = Def.FLK_NG;
                     System.Windows.Forms.MessageBox.Show(msg.ToString(),"Info FLKIdle()");
                 }
                 return func;
@@ -547,6 +554,7 @@ namespace Calib
                     func = dllApi.FLKIdle(hPort ,System.IntPtr.Zero);
                 }catch(Exception msg)
                 {
+                    func = Def.FLK_NG;
                     System.Windows.Forms.MessageBox.Show(msg.ToString(),"Info FLKIdle( , NULL)");
                 }
                 return func;
@@ -562,6 +570,7 @@ namespace Calib
                     func = dllApi.FLKCmdRecv(hPort ,ref endKind ,script);
                 }catch(Exception msg)
                 {
+                    func = Def.FLK_NG;
                     System.Windows.Forms.MessageBox.Show(msg.ToString(),"Info FLKCmdRecv()");
                 }
                 return func;
@@ -574,6 +583,7 @@ namespace Calib
                     func = dllApi.FLKCmdRecv(hPort ,ref endKind ,System.IntPtr.Zero);
                 }catch(Exception msg)
                 {
+                    func = Def.FLK_NG;
                     System.Windows.Forms.MessageBox.Show(msg.ToString(),"Info FLKCmdRecvFLKReceiveCommand( , , NULL)");
                 }
                 return func;
@@ -589,6 +599,7 @@ namespace Calib
                     func = dllApi.FLKFileDelete(hPort ,fName);
                 }catch(Exception msg)
                 {
+                    func = Def.FLK_NG;
                     System.Windows.Forms.MessageBox.Show(msg.ToString(),"Info FLKFileDelete()");
                 }
                 return func;
@@ -604,6 +615,7 @@ namespace Calib
                     func = dllApi.FLKFileMove(hPort ,sfName ,dfName);
                 }catch(Exception msg)
                 {
+                    func = Def.FLK_NG;
                     System.Windows.Forms.MessageBox.Show(msg.ToString(),"Info FLKFileMove()");
                 }
                 return func;
@@ -621,6 +633,7 @@ namespace Calib
                     func = dllApi.FLKMakeDir(hPort ,mDir ,ByteBuf ,atr);
                 }catch(Exception msg)
                 {
+                    func = Def.FLK_NG;
                     System.Windows.Forms.MessageBox.Show(msg.ToString(),"Info FLKMakeDir()");
                 }
                 return func;
@@ -638,6 +651,7 @@ namespace Calib
                     MoFlinkLibNet.inCall.ByteBufToFLK_FINFOEX(ByteBuf, ref finfoex);
                 }catch(Exception msg)
                 {
+                    func = Def.FLK_NG;
                     System.Windows.Forms.MessageBox.Show(msg.ToString(),"Info FLKGetFileInfoEx()");
                 }
                 return func;
@@ -655,6 +669,7 @@ namespace Calib
                     func = dllApi.FLKSetFileInfoEx(hPort ,ByteBuf);
                 }catch(Exception msg)
                 {
+                    func = Def.FLK_NG;
                     System.Windows.Forms.MessageBox.Show(msg.ToString(),"Info FLKSetFileInfoEx()");
                 }
                 return func;
@@ -684,6 +699,7 @@ namespace Calib
                     }
                 }catch(Exception msg)
                 {
+                    func = Def.FLK_NG;
                     System.Windows.Forms.MessageBox.Show(msg.ToString(),"Info FLKDateTime()");
                 }
                 return func;
@@ -701,6 +717,7 @@ namespace Calib
                     MoFlinkLibNet.inCall.ByteBufToFLK_DINFO(ByteBuf, ref dinfo);
                 }catch(Exception msg)
                 {
+                    func = Def.FLK_NG;
                     System.Windows.Forms.MessageBox.Show(msg.ToString(),"Info FLKGetDiskInfo()");
                 }
                 return func;
@@ -718,6 +735,7 @@ namespace Calib
                     MoFlinkLibNet.inCall.ByteBufToFLK_SYSINFO(ByteBuf, ref sysinfo);
                 }catch(Exception msg)
                 {
+                    func = Def.FLK_NG;
                     System.Windows.Forms.MessageBox.Show(msg.ToString(),"Info FLKGetSysInfo()");
                 }
                 return func;
@@ -733,6 +751,7 @@ namespace Calib
                     func = dllApi.FLKMsgSend(hPort ,msg);
                 }catch(Exception msgex)
                 {
+                    func = Def.FLK_NG;
                     System.Windows.Forms.MessageBox.Show(msgex.ToString(),"Info FLKMsgSend()");
                 }
                 return func;
@@ -748,6 +767,7 @@ namespace Calib
                     func = dllApi.FLKBeep(hPort);
                 }catch(Exception msg)
                 {
+                    func = Def.FLK_NG;
                     System.Windows.Forms.MessageBox.Show(msg.ToString(),"Info FLKBeep()");
                 }
                 return func;
