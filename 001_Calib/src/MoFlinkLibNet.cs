@@ -422,7 +422,7 @@ namespace Calib
                 byte[] ByteBuf = new byte[rsprm.lengths];
                 try
                 {
-                    MoFlinkLibNet.inCall.FLK_PSPARToByteBuf(ref rsprm, ByteBuf);
+                    MoFlinkLibNet.inCall.FLK_RSPRMToByteBuf(ref rsprm, ByteBuf);
 		            ptr = dllApi.FLKOpen(device ,cString, ByteBuf ,mode ,hwnd, message);
                 }catch(Exception msg)
                 {
@@ -780,7 +780,7 @@ namespace Calib
         private class inCall
         {
             public inCall(){}
-            public static void FLK_PSPARToByteBuf(ref FLK_RSPRM Rsprm, byte[] ByteBuf)
+            public static void FLK_RSPRMToByteBuf(ref FLK_RSPRM Rsprm, byte[] ByteBuf)
             {
                 int index = 0;	//バッファポインタの位置
 

@@ -9,10 +9,10 @@ Public Class Api
     ''' </summary>
     Public Shared Function FLKOpen(ByVal device As String, ByVal cString() As Char, ByVal rsprm As FLK_RSPRM, ByVal mode As Short, ByVal hwnd As IntPtr, ByVal message As UInt32) As IntPtr
         ' rsprm.lengths sets the buffer size. It must cover the four fields that
-        ' FLK_PSPARToByteBuf copies, or Array.Copy throws.
+        ' FLK_RSPRMToByteBuf copies, or Array.Copy throws.
         Dim byteRsprm(rsprm.lengths - 1) As Byte
 
-        inCall.FLK_PSPARToByteBuf(rsprm, byteRsprm)
+        inCall.FLK_RSPRMToByteBuf(rsprm, byteRsprm)
         Dim retVal As IntPtr = dllApi.FLKOpen(device, cString, byteRsprm, mode, hwnd, message)
         Return (retVal)
     End Function
@@ -196,7 +196,7 @@ Public Class Api
         ''' speed, length, parity and stop_bit are packed back to back with no padding, each
         ''' Marshal.SizeOf its own field wide.
         ''' </summary>
-        Public Shared Sub FLK_PSPARToByteBuf(ByVal Rsprm As FLK_RSPRM, ByVal ByteBuf() As Byte)
+        Public Shared Sub FLK_RSPRMToByteBuf(ByVal Rsprm As FLK_RSPRM, ByVal ByteBuf() As Byte)
             Dim offset As Integer
             System.Array.Copy(BitConverter.GetBytes(Rsprm.speed), 0, ByteBuf, offset, Marshal.SizeOf(Rsprm.speed))
             offset += Marshal.SizeOf(Rsprm.speed)
