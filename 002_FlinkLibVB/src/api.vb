@@ -136,7 +136,7 @@ Public Class Api
     ''' the buffer and then decodes it into datetime.
     ''' </summary>
     Public Shared Function FLKDateTime(ByVal hPort As IntPtr, ByVal mode As Short, ByVal datetime As FLK_DATETIME) As Integer
-        Dim retVal, ret As Integer
+        Dim retVal As Integer
         Dim byteDatetime(datetime.length - 1) As Byte
         Select Case mode
             Case 2
