@@ -132,23 +132,23 @@ Public Class Api
 #Region "環境設定"
 
     ''' <summary>
-    ''' Mode 2 encodes datetime and passes it to the native call. Mode 1 lets the native call fill
-    ''' the buffer and then decodes it into datetime.
+    ''' FLK_SET_MODE encodes datetime and passes it to the native call. FLK_GET_MODE lets the native
+    ''' call fill the buffer and then decodes it into datetime.
     ''' </summary>
     Public Shared Function FLKDateTime(ByVal hPort As IntPtr, ByVal mode As Short, ByVal datetime As FLK_DATETIME) As Integer
         Dim retVal As Integer
         Dim byteDatetime(datetime.length - 1) As Byte
         Select Case mode
-            Case 2
+            Case Def.FLK_SET_MODE
                 inCall.FLK_DATETIMEToByteBuf(datetime, byteDatetime)
                 retVal = dllApi.FLKDateTime(hPort, mode, byteDatetime)
-            Case 1
+            Case Def.FLK_GET_MODE
                 retVal = dllApi.FLKDateTime(hPort, mode, byteDatetime)
                 inCall.ByteBufToFLK_DATETIME(byteDatetime, datetime)
-            ' Any other mode returns -2 without calling the native library, and datetime is left
+            ' Any other mode returns FLK_PRM without calling the native library, and datetime is left
             ' untouched.
             Case Else
-                retVal = -2
+                retVal = Def.FLK_PRM
         End Select
         Return (retVal)
     End Function
