@@ -42,7 +42,7 @@ Public Class Api
     ''' through errinfo's fields, and the return value is whatever the native call returned.
     ''' </summary>
     Public Shared Function FLKReadErrStat(ByVal hPort As IntPtr, ByVal errinfo As FLK_ERRINFO) As Integer
-        Dim byteErrinfo(CInt(errinfo.length - 1)) As Byte
+        Dim byteErrinfo(errinfo.length - 1) As Byte
         Dim retVal As Integer = dllApi.FLKReadErrStat(hPort, byteErrinfo)
         inCall.ByteBufToFLK_ERRINFO(byteErrinfo, errinfo)
         Return (retVal)
@@ -53,7 +53,7 @@ Public Class Api
     ''' decoded.
     ''' </summary>
     Public Shared Function FLKReadStatus(ByVal hPort As IntPtr, ByVal flkstatus As FLK_STATUS) As Integer
-        Dim byteFlkstatus(CInt(flkstatus.length - 1)) As Byte
+        Dim byteFlkstatus(flkstatus.length - 1) As Byte
         Dim retVal As Integer = dllApi.FLKReadStatus(hPort, byteFlkstatus)
         inCall.ByteBufToFLK_STATUS(byteFlkstatus, flkstatus)
         Return (retVal)
@@ -114,14 +114,14 @@ Public Class Api
     ''' decoded.
     ''' </summary>
     Public Shared Function FLKGetFileInfoEx(ByVal hPort As IntPtr, ByVal mode As Short, ByVal fName As String, ByVal finfoex As FLK_FINFOEX) As Integer
-        Dim byteFinfoex(CInt(finfoex.length - 1)) As Byte
+        Dim byteFinfoex(finfoex.length - 1) As Byte
         Dim retVal As Integer = dllApi.FLKGetFileInfoEx(hPort, mode, fName, byteFinfoex)
         inCall.ByteBufToFLK_FINFOEX(byteFinfoex, finfoex)
         Return (retVal)
     End Function
 
     Public Shared Function FLKSetFileInfoEx(ByVal hPort As IntPtr, ByVal finfoex As FLK_FINFOEX) As Integer
-        Dim byteFinfoex(CInt(finfoex.length - 1)) As Byte
+        Dim byteFinfoex(finfoex.length - 1) As Byte
         inCall.FLK_FINFOEXToByteBuf(finfoex, byteFinfoex)
         Dim retVal As Integer = dllApi.FLKSetFileInfoEx(hPort, byteFinfoex)
         Return (retVal)
