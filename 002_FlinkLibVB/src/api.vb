@@ -310,14 +310,12 @@ Public Class Api
         Public Shared Sub FLK_FINFOEXToByteBuf(ByVal finfoex As FLK_FINFOEX, ByVal ByteBuf() As Byte)
             Dim wChar As Integer
             Dim offset As Integer
-            Dim byteWchar(finfoex.name.Length - 1) As Char
-            finfoex.name.CopyTo(byteWchar, 0)
             ' The name is always written as exactly 256 UTF-16 units. Shorter names are padded
             ' with zeros, and only the first 256 characters of a longer name are written, with no
             ' terminator.
             For i As Integer = 0 To 255
                 If (i < finfoex.name.Length) Then
-                    wChar = AscW(byteWchar(i))
+                    wChar = AscW(finfoex.name(i))
                 Else
                     wChar = 0
                 End If
