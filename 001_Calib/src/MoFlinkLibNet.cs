@@ -435,7 +435,7 @@ namespace Calib
             #region [FLKFileSend]
             public static int FLKFileSend(IntPtr hPort,Int16 mode, string fName, string dir, Int16 protect)
             {
-                int func = 0;
+                int func = Def.FLK_OK;
                 try
                 {
                     func = dllApi.FLKFileSend(hPort,mode ,fName ,dir,protect);
@@ -451,7 +451,7 @@ namespace Calib
             #region [FLKFileAdd]
             public static int FLKFileAdd(IntPtr hPort,string sfName, string rfName)
             {
-                int func = 0;
+                int func = Def.FLK_OK;
                 try
                 {
                     func = dllApi.FLKFileAdd(hPort,sfName ,rfName);
@@ -467,7 +467,7 @@ namespace Calib
             #region [FLKFileRecv]
             public static int FLKFileRecv(IntPtr hPort,Int16 mode, string fName, string dir, Int16 protect)
             {
-                int func = 0;
+                int func = Def.FLK_OK;
                 try
                 {
                     func = dllApi.FLKFileRecv(hPort,mode,fName,dir,protect);
@@ -483,7 +483,7 @@ namespace Calib
             #region [FLKClose]
             public static int FLKClose(IntPtr hPort, Int16 endKind)
             {
-                int func = 0;
+                int func = Def.FLK_OK;
                 try
                 {
                     func = dllApi.FLKClose(hPort ,endKind);
@@ -499,7 +499,7 @@ namespace Calib
             #region [FLKReadErrStat]
             public static int FLKReadErrStat(IntPtr hPort, FLK_ERRINFO errinfo)
             {
-                int func = 0;
+                int func = Def.FLK_OK;
                 byte[] ByteBuf = new byte[errinfo.length];
                 try
                 {
@@ -517,7 +517,7 @@ namespace Calib
             #region [FLKReadStatus]
             public static int FLKReadStatus(IntPtr hPort, FLK_STATUS flkstatus)
             {
-                int func = 0;
+                int func = Def.FLK_OK;
                 byte[] ByteBuf = new byte[flkstatus.length];
                 try
                 {
@@ -535,7 +535,7 @@ namespace Calib
             #region [FLKIdle]
             public static int FLKIdle(IntPtr hPort,string script)
             {
-                int func = 0;
+                int func = Def.FLK_OK;
                 try
                 {
                     func = dllApi.FLKIdle(hPort ,script);
@@ -548,7 +548,7 @@ namespace Calib
             }
             public static int FLKIdle(IntPtr hPort,IntPtr NULLPtr)
             {
-                int func = 0;
+                int func = Def.FLK_OK;
                 try
                 {
                     func = dllApi.FLKIdle(hPort ,System.IntPtr.Zero);
@@ -564,7 +564,7 @@ namespace Calib
             #region [FLK_CmdRecv]
             public static int FLKCmdRecv(IntPtr hPort, ref Int16 endKind, string script)
             {
-                int func = 0;
+                int func = Def.FLK_OK;
                 try
                 {
                     func = dllApi.FLKCmdRecv(hPort ,ref endKind ,script);
@@ -577,7 +577,7 @@ namespace Calib
             }
             public static int FLKCmdRecv(IntPtr hPort, ref Int16 endKind, IntPtr NULLPtr)
             {
-                int func = 0;
+                int func = Def.FLK_OK;
                 try
                 {
                     func = dllApi.FLKCmdRecv(hPort ,ref endKind ,System.IntPtr.Zero);
@@ -593,7 +593,7 @@ namespace Calib
             #region [FLK_FileDlelete]
             public static int FLKFileDelete(IntPtr hPort, string fName)
             {
-                int func = 0;
+                int func = Def.FLK_OK;
                 try
                 {
                     func = dllApi.FLKFileDelete(hPort ,fName);
@@ -609,7 +609,7 @@ namespace Calib
             #region [FLK_FileMove]
             public static int FLKFileMove(IntPtr hPort, string sfName, string dfName)
             {
-                int func = 0;
+                int func = Def.FLK_OK;
                 try
                 {
                     func = dllApi.FLKFileMove(hPort ,sfName ,dfName);
@@ -625,7 +625,7 @@ namespace Calib
             #region [FLK_MakeDir]
             public static int FLKMakeDir(IntPtr hPort, string mDir, FLK_DATETIME datetime, Byte atr)
             {
-                int func = 0;
+                int func = Def.FLK_OK;
                 byte[] ByteBuf = new byte[datetime.length];
                 try
                 {
@@ -643,7 +643,7 @@ namespace Calib
             #region [FLKGetFileInfoEx]
             public static int FLKGetFileInfoEx(IntPtr hPort, Int16 mode, string fName, FLK_FINFOEX finfoex)
             {
-                int func = 0;
+                int func = Def.FLK_OK;
                 byte[] ByteBuf = new byte[finfoex.length];
                 try
                 {
@@ -661,7 +661,7 @@ namespace Calib
             #region [FLKSetFileInfoEx]
             public static int FLKSetFileInfoEx(IntPtr hPort, FLK_FINFOEX finfoex)
             {
-                int func = 0;
+                int func = Def.FLK_OK;
                 byte[] ByteBuf = new byte[finfoex.length];
                 try
                 {
@@ -679,7 +679,7 @@ namespace Calib
             #region [FLKDateTime]
             public static int FLKDateTime(IntPtr hPort, Int16 mode, FLK_DATETIME datetime)
             {
-                int func = 0;
+                int func = Def.FLK_OK;
                 byte[] ByteBuf = new byte[datetime.length];
                 try
                 {
@@ -709,7 +709,7 @@ namespace Calib
             #region [FLKGetDiskInfo]
             public static int FLKGetDiskInfo(IntPtr hPort, Byte drive, FLK_DINFO dinfo)
             {
-                int func = 0;
+                int func = Def.FLK_OK;
                 byte[] ByteBuf = new byte[dinfo.length];
                 try
                 {
@@ -727,7 +727,7 @@ namespace Calib
             #region [FLKGetSysInfo]
             public static int FLKGetSysInfo(IntPtr hPort, FLK_SYSINFO sysinfo)
             {
-                int func = 0;
+                int func = Def.FLK_OK;
                 byte[] ByteBuf = new byte[sysinfo.length];
                 try
                 {
@@ -745,7 +745,7 @@ namespace Calib
             #region [FLKMsgSend]
             public static int FLKMsgSend(IntPtr hPort, string msg)
             {
-                int func = 0;
+                int func = Def.FLK_OK;
                 try
                 {
                     func = dllApi.FLKMsgSend(hPort ,msg);
@@ -761,7 +761,7 @@ namespace Calib
             #region [FLKBeep]
             public static int FLKBeep(IntPtr hPort)
             {
-                int func = 0;
+                int func = Def.FLK_OK;
                 try
                 {
                     func = dllApi.FLKBeep(hPort);
