@@ -156,7 +156,7 @@ Public Class ApiTests
         Assert.Equal(Def.FLK_OK, Api.FLKDateTime(h, Def.FLK_GET_MODE, now))
         Assert.Equal({31, 12, 2030, 23, 59}, {CInt(now.day), now.month, now.year, now.hour, now.min})
         Assert.InRange(now.sec, 0, 2)
-        Assert.Equal(-2, Api.FLKDateTime(h, 3, now))
+        Assert.Equal(Def.FLK_PRM, Api.FLKDateTime(h, 3, now))
         Assert.Equal(2030, now.year)
     End Sub
 
